@@ -11,10 +11,10 @@ Public Class DependencyInfo
     ' The same file at the same version is the same entry (List.Contains).
     Public Overrides Function Equals(obj As Object) As Boolean
         Dim other = TryCast(obj, DependencyInfo)
-        Return other IsNot Nothing AndAlso FileName = other.FileName AndAlso Version = other.Version AndAlso AliasName = other.AliasName
+        Return other IsNot Nothing AndAlso FileName = other.FileName AndAlso Version = other.Version
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return (FileName & "|" & Version & "|" & AliasName).GetHashCode()
+        Return (FileName & "|" & Version).GetHashCode()
     End Function
 End Class

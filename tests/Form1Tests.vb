@@ -1,13 +1,18 @@
 Imports System.IO
+Imports System.Reflection
+Imports System.Xml.Serialization
 Imports Microsoft.Win32
 Imports Xunit
 
+' Runs against the stand-ins of stubs/ (stubs/run): the update server with stubs/update, t3cp.exe and libole32.so.
 Public Class Form1Tests
 
+    Private Shared ReadOnly served As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "update")
     Private ReadOnly installFolder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
 
     Public Sub New()
         Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Registry.SetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", installFolder)
     End Sub
 
@@ -22,5 +27,113 @@ Public Class Form1Tests
         Assert.Equal("T3CP Starter: Checking for updates", form.Label1.Text)
         Assert.NotNull(form.PictureBox1.Image)
         form.Close()
+    End Sub
+
+    <Fact>
+    Public Sub F12ShowsPathAndVersion()
+        Dim form As New Form1()
+        form.Show()
+        form.Timer1.Stop()
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {New KeyEventArgs(Keys.F12)})
+        Assert.True(form.lblPath.Visible)
+        Assert.True(form.lblVersion.Visible)
+        form.Close()
+    End Sub
+
+    <Fact>
+    Public Sub CheckWithoutLocalListShowsTheUpdateScreen()
+        Dim form As New Form1()
+        form.Show()
+        WaitFor(Function() form.Button1.Visible)
+        Assert.Equal("New Version: 1.2.0", form.lblt3cpVersion.Text)
+        Assert.True(form.ProgressBar1.Visible)
+        Assert.True(form.chkDesktop.Visible)
+        form.Close()
+    End Sub
+
+    <Fact>
+    Public Sub InstallDownloadsTheFilesWritesListAndLinkAndStartsT3CP()
+        Dim link = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory), "T3CP.lnk")
+        File.Delete(link)
+        Dim form As New Form1()
+        form.Show()
+        WaitFor(Function() form.Button1.Visible)
+        form.Button1.PerformClick()
+
+        Dim serverList = ReadList(Path.Combine(served, "dependencies.xml"))
+        For Each d In serverList
+            Assert.Equal(File.ReadAllBytes(Path.Combine(served, d.AliasName)), File.ReadAllBytes(Path.Combine(installFolder, d.FileName)))
+        Next
+        Assert.Equal(serverList, ReadList(Path.Combine(installFolder, "t3cpDependencies.xml")))
+        Assert.Contains("Target=" & Path.Combine(installFolder, "t3cp.exe"), File.ReadAllText(link))
+        AssertT3CPGotTheArguments()
+        Assert.True(form.IsDisposed)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateDownloadsOnlyChangedFilesAndReplacesTheirEntries()
+        Directory.CreateDirectory(installFolder)
+        Dim localList = ReadList(Path.Combine(served, "dependencies.xml"))
+        localList(0) = New DependencyInfo With {.FileName = "t3cp.exe", .Version = "1.1.0", .AliasName = "t3cp_1.1.0.exe"}
+        Using writer As New StreamWriter(Path.Combine(installFolder, "t3cpDependencies.xml"))
+            Dim ser As New XmlSerializer(GetType(List(Of DependencyInfo)))
+            ser.Serialize(writer, localList)
+        End Using
+        File.WriteAllText(Path.Combine(installFolder, "t3cp.ini"), "current")
+        Dim form As New Form1()
+        form.Show()
+        WaitFor(Function() form.Button1.Visible)
+        form.chkDesktop.Checked = False
+        form.Button1.PerformClick()
+
+        Assert.Equal("current", File.ReadAllText(Path.Combine(installFolder, "t3cp.ini")))
+        Assert.Equal(ReadList(Path.Combine(served, "dependencies.xml")).OrderBy(Function(d) d.FileName),
+                     ReadList(Path.Combine(installFolder, "t3cpDependencies.xml")).OrderBy(Function(d) d.FileName))
+        AssertT3CPGotTheArguments()
+    End Sub
+
+    <Fact>
+    Public Sub CheckWithCurrentListStartsT3CPAndCloses()
+        Directory.CreateDirectory(installFolder)
+        File.Copy(Path.Combine(served, "dependencies.xml"), Path.Combine(installFolder, "t3cpDependencies.xml"))
+        File.Copy(Path.Combine(served, "t3cp_1.2.0.exe"), Path.Combine(installFolder, "t3cp.exe"))
+        Dim form As New Form1()
+        form.Show()
+        WaitFor(Function() form.IsDisposed)
+        Assert.False(form.Button1.Visible)
+        AssertT3CPGotTheArguments()
+    End Sub
+
+    <Fact>
+    Public Sub TargetPathsStayInTheInstallFolder()
+        Dim form As New Form1()
+        form.Show()
+        form.Timer1.Stop()
+        Dim getTargetPath = GetType(Form1).GetMethod("GetTargetPath", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.Equal(Path.Combine(installFolder, "lib", "a.dll"), getTargetPath.Invoke(form, {Path.Combine("lib", "a.dll")}))
+        Dim refused = Assert.Throws(Of TargetInvocationException)(Function() getTargetPath.Invoke(form, {Path.Combine("..", "evil.exe")}))
+        Assert.IsType(Of InvalidOperationException)(refused.InnerException)
+        form.Close()
+    End Sub
+
+    Private Sub AssertT3CPGotTheArguments()
+        Dim record = Path.Combine(installFolder, "t3cp-args.txt")
+        WaitFor(Function() File.Exists(record) AndAlso Process.GetProcessesByName("t3cp").Length = 0)
+        Assert.Equal(String.Join(" ", Environment.GetCommandLineArgs().Skip(1)), File.ReadAllText(record))
+    End Sub
+
+    Private Shared Function ReadList(file As String) As List(Of DependencyInfo)
+        Using reader As New StreamReader(file)
+            Return DirectCast(New XmlSerializer(GetType(List(Of DependencyInfo))).Deserialize(reader), List(Of DependencyInfo))
+        End Using
+    End Function
+
+    Private Shared Sub WaitFor(condition As Func(Of Boolean))
+        Dim deadline = Date.Now.AddSeconds(30)
+        Do Until condition()
+            Assert.True(Date.Now < deadline, "timed out")
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
     End Sub
 End Class
