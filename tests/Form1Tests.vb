@@ -18,9 +18,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub StartCreatesTheInstallFolderAndShowsIt()
-        Dim form As New Form1()
-        form.Show()
-        form.Timer1.Stop()
+        Dim form = ShownWithoutUpdateCheck()
         Assert.True(Directory.Exists(installFolder))
         Assert.Equal(installFolder, form.lblPath.Text)
         Assert.Equal("Install", form.Button1.Text)
@@ -31,9 +29,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub F12ShowsPathAndVersion()
-        Dim form As New Form1()
-        form.Show()
-        form.Timer1.Stop()
+        Dim form = ShownWithoutUpdateCheck()
         GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {New KeyEventArgs(Keys.F12)})
         Assert.True(form.lblPath.Visible)
         Assert.True(form.lblVersion.Visible)
@@ -106,15 +102,21 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub TargetPathsStayInTheInstallFolder()
-        Dim form As New Form1()
-        form.Show()
-        form.Timer1.Stop()
+        Dim form = ShownWithoutUpdateCheck()
         Dim getTargetPath = GetType(Form1).GetMethod("GetTargetPath", BindingFlags.NonPublic Or BindingFlags.Instance)
         Assert.Equal(Path.Combine(installFolder, "lib", "a.dll"), getTargetPath.Invoke(form, {Path.Combine("lib", "a.dll")}))
         Dim refused = Assert.Throws(Of TargetInvocationException)(Function() getTargetPath.Invoke(form, {Path.Combine("..", "evil.exe")}))
         Assert.IsType(Of InvalidOperationException)(refused.InnerException)
         form.Close()
     End Sub
+
+    ' Form1 as the program shows it, with the update check that follows the start held back.
+    Private Shared Function ShownWithoutUpdateCheck() As Form1
+        Dim form As New Form1()
+        form.Show()
+        form.Timer1.Stop()
+        Return form
+    End Function
 
     Private Sub AssertT3CPGotTheArguments()
         Dim record = Path.Combine(installFolder, "t3cp-args.txt")
