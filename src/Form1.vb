@@ -73,6 +73,7 @@ Public Class Form1
 
     Private Sub OnDownloadDependenciesFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
         Try
+            If e.Error IsNot Nothing Then Throw e.Error
             serverFilesStatus = ReadDependenciesFromFile(tempDependenciesPath)
             Dim canUpdate As Boolean = False
             For Each d In serverFilesStatus
@@ -277,7 +278,7 @@ Public Class Form1
             Dim argList As String() = Environment.GetCommandLineArgs()
             Dim Args As String = String.Empty
             For i As Integer = 1 To argList.Length - 1
-                Args = Args & argList(i) & " "
+                Args = Args & """" & argList(i) & """ "
             Next
             Dim t3cpp = Path.Combine(currnetDirectory, "t3cp.exe")
 
@@ -326,7 +327,7 @@ Public Class Form1
             Dim argList As String() = Environment.GetCommandLineArgs()
             Dim Args As String = String.Empty
             For i As Integer = 1 To argList.Length - 1
-                Args = Args & argList(i) & " "
+                Args = Args & """" & argList(i) & """ "
             Next
             Process.Start(t3cpp, Args)
         End If
@@ -362,6 +363,8 @@ Public Class Form1
                 System.IO.Directory.CreateDirectory(currnetDirectory)
             End If
             lblPath.Text = currnetDirectory
+            currentDependenciesPath = Path.Combine(currnetDirectory, "t3cpDependencies.xml")
+            currentFilesStatus = ReadDependenciesFromFile(currentDependenciesPath)
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", currnetDirectory)
         End If
 

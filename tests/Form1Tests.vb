@@ -68,14 +68,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub UpdateDownloadsOnlyChangedFilesAndReplacesTheirEntries()
-        Directory.CreateDirectory(installFolder)
-        Dim localList = ReadList(Path.Combine(served, "dependencies.xml"))
-        localList(0) = New DependencyInfo With {.FileName = "t3cp.exe", .Version = "1.1.0", .AliasName = "t3cp_1.1.0.exe"}
-        Using writer As New StreamWriter(Path.Combine(installFolder, "t3cpDependencies.xml"))
-            Dim ser As New XmlSerializer(GetType(List(Of DependencyInfo)))
-            ser.Serialize(writer, localList)
-        End Using
-        File.WriteAllText(Path.Combine(installFolder, "t3cp.ini"), "current")
+        InstallWithAnOldT3CP()
         Dim form As New Form1()
         form.Show()
         WaitFor(Function() form.Button1.Visible)
@@ -89,6 +82,29 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub UpdateAfterAFolderPickFillsTheNewFolder()
+        InstallWithAnOldT3CP()
+        ' The dialog's tree reaches the home folder, not /tmp.
+        Dim newFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), Path.GetRandomFileName())
+        Directory.CreateDirectory(newFolder)
+        Dim form As New Form1()
+        form.Show()
+        WaitFor(Function() form.Button1.Visible)
+        PickFolder(form, newFolder)
+        Assert.Equal(newFolder, form.lblPath.Text)
+        form.chkDesktop.Checked = False
+        form.Button1.PerformClick()
+
+        Dim serverList = ReadList(Path.Combine(served, "dependencies.xml"))
+        For Each d In serverList
+            Assert.True(File.Exists(Path.Combine(newFolder, d.FileName)), d.FileName)
+        Next
+        Assert.Equal(serverList.OrderBy(Function(d) d.FileName), ReadList(Path.Combine(newFolder, "t3cpDependencies.xml")).OrderBy(Function(d) d.FileName))
+        WaitFor(Function() File.Exists(Path.Combine(newFolder, "t3cp-args.txt")) AndAlso Process.GetProcessesByName("t3cp").Length = 0)
+        Directory.Delete(newFolder, True)
+    End Sub
+
+    <Fact>
     Public Sub CheckWithCurrentListStartsT3CPAndCloses()
         Directory.CreateDirectory(installFolder)
         File.Copy(Path.Combine(served, "dependencies.xml"), Path.Combine(installFolder, "t3cpDependencies.xml"))
@@ -98,6 +114,24 @@ Public Class Form1Tests
         WaitFor(Function() form.IsDisposed)
         Assert.False(form.Button1.Visible)
         AssertT3CPGotTheArguments()
+    End Sub
+
+    <Fact>
+    Public Sub ArgumentsWithSpacesReachT3CPWhole()
+        Dim home = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim folder = Path.Combine(home, "Local", "T3CP")
+        Directory.CreateDirectory(folder)
+        File.Copy(Path.Combine(served, "dependencies.xml"), Path.Combine(folder, "t3cpDependencies.xml"))
+        File.Copy(Path.Combine(served, "t3cp_1.2.0.exe"), Path.Combine(folder, "t3cp.exe"))
+        Dim document = Path.Combine(home, "My Files", "a b.txt")
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "T3CPStarter.exe") & """ """ & document & """ -x") With {.UseShellExecute = False}
+        start.EnvironmentVariables("HOME") = home
+        start.EnvironmentVariables.Remove("XDG_CONFIG_HOME")
+        Assert.True(Process.Start(start).WaitForExit(30000))
+
+        Dim record = Path.Combine(folder, "t3cp-args.txt")
+        WaitFor(Function() File.Exists(record) AndAlso Process.GetProcessesByName("t3cp").Length = 0)
+        Assert.Equal(document & vbLf & "-x", File.ReadAllText(record))
     End Sub
 
     <Fact>
@@ -118,10 +152,38 @@ Public Class Form1Tests
         Return form
     End Function
 
+    ' An install of the server's files whose list names an older t3cp.exe.
+    Private Sub InstallWithAnOldT3CP()
+        Directory.CreateDirectory(installFolder)
+        Dim localList = ReadList(Path.Combine(served, "dependencies.xml"))
+        localList(0) = New DependencyInfo With {.FileName = "t3cp.exe", .Version = "1.1.0", .AliasName = "t3cp_1.1.0.exe"}
+        Using writer As New StreamWriter(Path.Combine(installFolder, "t3cpDependencies.xml"))
+            Dim ser As New XmlSerializer(GetType(List(Of DependencyInfo)))
+            ser.Serialize(writer, localList)
+        End Using
+        File.WriteAllText(Path.Combine(installFolder, "t3cp.ini"), "current")
+    End Sub
+
+    ' Clicks Folder and answers the folder dialog as a user does: selects the folder in its tree, then OK.
+    Private Shared Sub PickFolder(form As Form1, folder As String)
+        Dim answer As New Timer With {.Interval = 100}
+        AddHandler answer.Tick,
+            Sub()
+                Dim dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form)
+                If dialog Is Nothing Then Return
+                answer.Stop()
+                Dim tree = dialog.Controls.OfType(Of TreeView)().Single()
+                tree.GetType().GetProperty("SelectedPath").SetValue(tree, folder)
+                dialog.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+            End Sub
+        answer.Start()
+        form.btnFolder.PerformClick()
+    End Sub
+
     Private Sub AssertT3CPGotTheArguments()
         Dim record = Path.Combine(installFolder, "t3cp-args.txt")
         WaitFor(Function() File.Exists(record) AndAlso Process.GetProcessesByName("t3cp").Length = 0)
-        Assert.Equal(String.Join(" ", Environment.GetCommandLineArgs().Skip(1)), File.ReadAllText(record))
+        Assert.Equal(String.Join(vbLf, Environment.GetCommandLineArgs().Skip(1)), File.ReadAllText(record))
     End Sub
 
     Private Shared Function ReadList(file As String) As List(Of DependencyInfo)
