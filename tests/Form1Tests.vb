@@ -62,7 +62,7 @@ Public Class Form1Tests
         Next
         Assert.Equal(serverList, ReadList(Path.Combine(installFolder, "t3cpDependencies.xml")))
         Assert.Contains("Target=" & Path.Combine(installFolder, "t3cp.exe"), File.ReadAllText(link))
-        AssertT3CPGotTheArguments()
+        AssertT3CPGotTheArguments(installFolder)
         Assert.True(form.IsDisposed)
     End Sub
 
@@ -78,7 +78,7 @@ Public Class Form1Tests
         Assert.Equal("current", File.ReadAllText(Path.Combine(installFolder, "t3cp.ini")))
         Assert.Equal(ReadList(Path.Combine(served, "dependencies.xml")).OrderBy(Function(d) d.FileName),
                      ReadList(Path.Combine(installFolder, "t3cpDependencies.xml")).OrderBy(Function(d) d.FileName))
-        AssertT3CPGotTheArguments()
+        AssertT3CPGotTheArguments(installFolder)
     End Sub
 
     <Fact>
@@ -100,38 +100,32 @@ Public Class Form1Tests
             Assert.True(File.Exists(Path.Combine(newFolder, d.FileName)), d.FileName)
         Next
         Assert.Equal(serverList.OrderBy(Function(d) d.FileName), ReadList(Path.Combine(newFolder, "t3cpDependencies.xml")).OrderBy(Function(d) d.FileName))
-        WaitFor(Function() File.Exists(Path.Combine(newFolder, "t3cp-args.txt")) AndAlso Process.GetProcessesByName("t3cp").Length = 0)
+        AssertT3CPGotTheArguments(newFolder)
         Directory.Delete(newFolder, True)
     End Sub
 
     <Fact>
     Public Sub CheckWithCurrentListStartsT3CPAndCloses()
-        Directory.CreateDirectory(installFolder)
-        File.Copy(Path.Combine(served, "dependencies.xml"), Path.Combine(installFolder, "t3cpDependencies.xml"))
-        File.Copy(Path.Combine(served, "t3cp_1.2.0.exe"), Path.Combine(installFolder, "t3cp.exe"))
+        InstallCurrentFiles(installFolder)
         Dim form As New Form1()
         form.Show()
         WaitFor(Function() form.IsDisposed)
         Assert.False(form.Button1.Visible)
-        AssertT3CPGotTheArguments()
+        AssertT3CPGotTheArguments(installFolder)
     End Sub
 
     <Fact>
     Public Sub ArgumentsWithSpacesReachT3CPWhole()
         Dim home = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Dim folder = Path.Combine(home, "Local", "T3CP")
-        Directory.CreateDirectory(folder)
-        File.Copy(Path.Combine(served, "dependencies.xml"), Path.Combine(folder, "t3cpDependencies.xml"))
-        File.Copy(Path.Combine(served, "t3cp_1.2.0.exe"), Path.Combine(folder, "t3cp.exe"))
+        InstallCurrentFiles(folder)
         Dim document = Path.Combine(home, "My Files", "a b.txt")
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "T3CPStarter.exe") & """ """ & document & """ -x") With {.UseShellExecute = False}
         start.EnvironmentVariables("HOME") = home
         start.EnvironmentVariables.Remove("XDG_CONFIG_HOME")
         Assert.True(Process.Start(start).WaitForExit(30000))
 
-        Dim record = Path.Combine(folder, "t3cp-args.txt")
-        WaitFor(Function() File.Exists(record) AndAlso Process.GetProcessesByName("t3cp").Length = 0)
-        Assert.Equal(document & vbLf & "-x", File.ReadAllText(record))
+        Assert.Equal(document & vbLf & "-x", ArgumentsT3CPGot(folder))
     End Sub
 
     <Fact>
@@ -151,6 +145,13 @@ Public Class Form1Tests
         form.Timer1.Stop()
         Return form
     End Function
+
+    ' An install whose list names the server's current files, with the T3CP stand-in as t3cp.exe.
+    Private Shared Sub InstallCurrentFiles(folder As String)
+        Directory.CreateDirectory(folder)
+        File.Copy(Path.Combine(served, "dependencies.xml"), Path.Combine(folder, "t3cpDependencies.xml"))
+        File.Copy(Path.Combine(served, "t3cp_1.2.0.exe"), Path.Combine(folder, "t3cp.exe"))
+    End Sub
 
     ' An install of the server's files whose list names an older t3cp.exe.
     Private Sub InstallWithAnOldT3CP()
@@ -180,11 +181,16 @@ Public Class Form1Tests
         form.btnFolder.PerformClick()
     End Sub
 
-    Private Sub AssertT3CPGotTheArguments()
-        Dim record = Path.Combine(installFolder, "t3cp-args.txt")
-        WaitFor(Function() File.Exists(record) AndAlso Process.GetProcessesByName("t3cp").Length = 0)
-        Assert.Equal(String.Join(vbLf, Environment.GetCommandLineArgs().Skip(1)), File.ReadAllText(record))
+    Private Shared Sub AssertT3CPGotTheArguments(folder As String)
+        Assert.Equal(String.Join(vbLf, Environment.GetCommandLineArgs().Skip(1)), ArgumentsT3CPGot(folder))
     End Sub
+
+    ' Waits for the T3CP stand-in in the folder to record its arguments and end, and gives them.
+    Private Shared Function ArgumentsT3CPGot(folder As String) As String
+        Dim record = Path.Combine(folder, "t3cp-args.txt")
+        WaitFor(Function() File.Exists(record) AndAlso Process.GetProcessesByName("t3cp").Length = 0)
+        Return File.ReadAllText(record)
+    End Function
 
     Private Shared Function ReadList(file As String) As List(Of DependencyInfo)
         Using reader As New StreamReader(file)
