@@ -9,7 +9,7 @@ Public Class Form1
 
     Private currentFilesStatus As List(Of DependencyInfo)
     Private serverFilesStatus As List(Of DependencyInfo)
-    Private currnetDirectory As String
+    Private currentDirectory As String
     Private currentDependenciesPath As String
     Private tempDependenciesPath As String = Path.Combine(Path.GetTempPath, "t3cpDependencies.xml")
     Private rootPath As String = "http://t3cp-updates.example/update/"
@@ -19,25 +19,25 @@ Public Class Form1
     Private Sub Form1_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
         Try
 
-            currnetDirectory = Path.Combine(Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)), "Local\T3CP")
+            currentDirectory = Path.Combine(Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)), "Local\T3CP")
             If Not IsNothing(Registry.CurrentUser.OpenSubKey("Software\TELMEDOR\T3CP")) Then
                 Dim locat As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", "0").ToString
                 If locat = "0" Then
-                    My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", currnetDirectory)
+                    My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", currentDirectory)
                 Else
-                    currnetDirectory = locat
+                    currentDirectory = locat
                 End If
             Else
                 Registry.CurrentUser.CreateSubKey("Software\TELMEDOR\T3CP\")
-                My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", currnetDirectory)
+                My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", currentDirectory)
             End If
         Catch ex As Exception
         End Try
 
 
-        If Not System.IO.Directory.Exists(currnetDirectory) Then
+        If Not System.IO.Directory.Exists(currentDirectory) Then
             Try
-                System.IO.Directory.CreateDirectory(currnetDirectory)
+                System.IO.Directory.CreateDirectory(currentDirectory)
                 If spras = "de" Then
                     Me.Button1.Text = "Installieren"
                 Else
@@ -55,7 +55,7 @@ Public Class Form1
         End If
 
         lblVersion.Text = "V: " & Application.ProductVersion
-        lblPath.Text = currnetDirectory
+        lblPath.Text = currentDirectory
         If spras = "de" Then
             Label1.Text = "T3CP Starter: Prüfe vorhandene Updates"
             chkDesktop.Text = "Verknüpfung auf Desktop anlegen"
@@ -67,7 +67,7 @@ Public Class Form1
             chkStartMenu.Text = "Add Application shortcut to start menu"
             btnFolder.Text = "Folder"
         End If
-        currentDependenciesPath = Path.Combine(currnetDirectory, "t3cpDependencies.xml")
+        currentDependenciesPath = Path.Combine(currentDirectory, "t3cpDependencies.xml")
         Timer1.Start()
     End Sub
 
@@ -280,7 +280,7 @@ Public Class Form1
             For i As Integer = 1 To argList.Length - 1
                 Args = Args & """" & argList(i) & """ "
             Next
-            Dim t3cpp = Path.Combine(currnetDirectory, "t3cp.exe")
+            Dim t3cpp = Path.Combine(currentDirectory, "t3cp.exe")
 
             ' shortcuts
             If (chkDesktop.Checked = True) Then
@@ -310,7 +310,7 @@ Public Class Form1
     End Sub
 
     Private Function GetTargetPath(ByVal fileName As String) As String
-        Dim baseDir As String = Path.GetFullPath(currnetDirectory)
+        Dim baseDir As String = Path.GetFullPath(currentDirectory)
         If Not baseDir.EndsWith(Path.DirectorySeparatorChar.ToString) Then
             baseDir &= Path.DirectorySeparatorChar
         End If
@@ -322,7 +322,7 @@ Public Class Form1
     End Function
 
     Private Sub RunApp()
-        Dim t3cpp = Path.Combine(currnetDirectory, "t3cp.exe")
+        Dim t3cpp = Path.Combine(currentDirectory, "t3cp.exe")
         If File.Exists(t3cpp) Then
             Dim argList As String() = Environment.GetCommandLineArgs()
             Dim Args As String = String.Empty
@@ -358,14 +358,14 @@ Public Class Form1
     Private Sub btnFolder_Click(sender As System.Object, e As System.EventArgs) Handles btnFolder.Click
         Dim fbd As New FolderBrowserDialog
         If fbd.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            currnetDirectory = fbd.SelectedPath
-            If Not System.IO.Directory.Exists(currnetDirectory) Then
-                System.IO.Directory.CreateDirectory(currnetDirectory)
+            currentDirectory = fbd.SelectedPath
+            If Not System.IO.Directory.Exists(currentDirectory) Then
+                System.IO.Directory.CreateDirectory(currentDirectory)
             End If
-            lblPath.Text = currnetDirectory
-            currentDependenciesPath = Path.Combine(currnetDirectory, "t3cpDependencies.xml")
+            lblPath.Text = currentDirectory
+            currentDependenciesPath = Path.Combine(currentDirectory, "t3cpDependencies.xml")
             currentFilesStatus = ReadDependenciesFromFile(currentDependenciesPath)
-            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", currnetDirectory)
+            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TELMEDOR\T3CP", "Location", currentDirectory)
         End If
 
     End Sub
