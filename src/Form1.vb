@@ -127,7 +127,7 @@ Public Class Form1
         Return result
     End Function
 
-    Private Sub WriteDependenciesFromFile(ByVal currentAppPath As String, ByVal list As List(Of DependencyInfo))
+    Private Sub WriteDependenciesToFile(ByVal currentAppPath As String, ByVal list As List(Of DependencyInfo))
         If list IsNot Nothing Then
             Dim writer As New System.IO.StreamWriter(currentAppPath)
             Dim ser As New System.Xml.Serialization.XmlSerializer(list.GetType)
@@ -136,7 +136,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub UpdateVersio(ByVal currentFilesStatus As List(Of DependencyInfo), ByVal s As DependencyInfo)
+    Private Sub UpdateVersion(ByVal currentFilesStatus As List(Of DependencyInfo), ByVal s As DependencyInfo)
         Dim temp As List(Of DependencyInfo) = New List(Of DependencyInfo)(currentFilesStatus)
         For Each t In temp
             If t.FileName = s.FileName Then
@@ -268,12 +268,12 @@ Public Class Form1
 
                 Else
                     myWebClient.DownloadFile(New Uri(rootPath & s.AliasName), GetTargetPath(s.FileName))
-                    UpdateVersio(currentFilesStatus, s)
+                    UpdateVersion(currentFilesStatus, s)
                 End If
                 ProgressBar1.Value = Math.Min(Me.ProgressBar1.Value + precStep, 100)
             Next
 
-            WriteDependenciesFromFile(currentDependenciesPath, currentFilesStatus)
+            WriteDependenciesToFile(currentDependenciesPath, currentFilesStatus)
             ProgressBar1.Value = 100
             Dim argList As String() = Environment.GetCommandLineArgs()
             Dim Args As String = String.Empty
