@@ -107,10 +107,10 @@ Public Class Form1
         End Try
     End Sub
 
-    Private Function ReadDependenciesFromFile(ByVal currentAppPath As String) As List(Of DependencyInfo)
+    Private Function ReadDependenciesFromFile(ByVal dependenciesPath As String) As List(Of DependencyInfo)
         Dim result As New List(Of DependencyInfo)
-        If System.IO.File.Exists(currentAppPath) Then
-            Dim reader As New System.IO.StreamReader(currentAppPath)
+        If System.IO.File.Exists(dependenciesPath) Then
+            Dim reader As New System.IO.StreamReader(dependenciesPath)
 
             Dim ser As New System.Xml.Serialization.XmlSerializer(result.GetType)
             Dim settings As New System.Xml.XmlReaderSettings
@@ -127,9 +127,9 @@ Public Class Form1
         Return result
     End Function
 
-    Private Sub WriteDependenciesToFile(ByVal currentAppPath As String, ByVal list As List(Of DependencyInfo))
+    Private Sub WriteDependenciesToFile(ByVal dependenciesPath As String, ByVal list As List(Of DependencyInfo))
         If list IsNot Nothing Then
-            Dim writer As New System.IO.StreamWriter(currentAppPath)
+            Dim writer As New System.IO.StreamWriter(dependenciesPath)
             Dim ser As New System.Xml.Serialization.XmlSerializer(list.GetType)
             ser.Serialize(writer, list)
             writer.Close()
@@ -255,7 +255,7 @@ Public Class Form1
             Button1.Enabled = False
             Button2.Enabled = False
 
-            Dim precStep As Integer = 100 / serverFilesStatus.Count
+            Dim percentStep As Integer = 100 / serverFilesStatus.Count
             If ProcessAlreadyRunning("t3cp") Then
                 Application.Exit()
                 Return
@@ -270,7 +270,7 @@ Public Class Form1
                     myWebClient.DownloadFile(New Uri(rootPath & s.AliasName), GetTargetPath(s.FileName))
                     UpdateVersion(currentFilesStatus, s)
                 End If
-                ProgressBar1.Value = Math.Min(Me.ProgressBar1.Value + precStep, 100)
+                ProgressBar1.Value = Math.Min(Me.ProgressBar1.Value + percentStep, 100)
             Next
 
             WriteDependenciesToFile(currentDependenciesPath, currentFilesStatus)
@@ -280,16 +280,16 @@ Public Class Form1
             For i As Integer = 1 To argList.Length - 1
                 Args = Args & """" & argList(i) & """ "
             Next
-            Dim t3cpp = Path.Combine(currentDirectory, "t3cp.exe")
+            Dim t3cpPath = Path.Combine(currentDirectory, "t3cp.exe")
 
             ' shortcuts
             If (chkDesktop.Checked = True) Then
-                appShortcutToDesktop(t3cpp)
+                appShortcutToDesktop(t3cpPath)
             End If
             If (chkStartMenu.Checked = True) Then
-                appShortcutToStartMenu(t3cpp)
+                appShortcutToStartMenu(t3cpPath)
             End If
-            Process.Start(t3cpp, Args)
+            Process.Start(t3cpPath, Args)
 
             Me.Close()
         Catch ex As Exception
@@ -322,14 +322,14 @@ Public Class Form1
     End Function
 
     Private Sub RunApp()
-        Dim t3cpp = Path.Combine(currentDirectory, "t3cp.exe")
-        If File.Exists(t3cpp) Then
+        Dim t3cpPath = Path.Combine(currentDirectory, "t3cp.exe")
+        If File.Exists(t3cpPath) Then
             Dim argList As String() = Environment.GetCommandLineArgs()
             Dim Args As String = String.Empty
             For i As Integer = 1 To argList.Length - 1
                 Args = Args & """" & argList(i) & """ "
             Next
-            Process.Start(t3cpp, Args)
+            Process.Start(t3cpPath, Args)
         End If
         Me.Close()
     End Sub
